@@ -1,0 +1,43 @@
+''' <summary>
+''' Entry point. /dev registers devices before any form exists, using only the INI beside the
+''' executable.
+''' </summary>
+Public Class Main
+    '=================
+    '=================
+
+    Public Shared Sub Main()
+        ' ********************
+        '   Main()
+        '
+        Try
+            '
+            Dim nfi As System.Globalization.CultureInfo = New System.Globalization.CultureInfo("en-US")
+            Dim strINIFile As String = Application.StartupPath & "\" & My.Application.Info.AssemblyName & ".ini"      'PINChkT.ini
+            ' Any exception from here on is swallowed and the process exits without a message.
+            Dim strArg As String = Command().ToLower(nfi)
+            '
+            If InStr(strArg, "/dev") > 0 Then
+                Dim clsRegDevT3 As New RegDevT3
+                Call clsRegDevT3.RegDevice(strINIFile)
+                Return
+            End If
+            '
+            ' ********************
+            '
+            Dim g_oForm As System.Windows.Forms.Form = New mainForm()
+
+            ' With /s, Show returns without waiting; otherwise Main blocks until the dialog
+            ' closes.
+            If InStr(strArg, "/s") > 0 Then
+                Call g_oForm.Show()
+            Else
+                g_oForm.ShowDialog()
+            End If
+            g_oForm = Nothing
+
+        Catch eX As Exception
+            '
+        End Try
+    End Sub
+End Class
