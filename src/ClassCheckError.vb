@@ -378,7 +378,8 @@ Public Class ClassCheckError
 
     End Function
     Public Function GetBIOSInfo() As String
-        GetBIOSInfo = ""
+        GetBIOSInfo = " BIOS Version   : " & cRegRead(REG_HKLM_ID, "HARDWARE\DESCRIPTION\System\BIOS", "BIOSVersion") & vbCrLf & _
+                      " BIOS Date      : " & cRegRead(REG_HKLM_ID, "HARDWARE\DESCRIPTION\System\BIOS", "BIOSReleaseDate") & vbCrLf
 
     End Function
     ''' <summary>

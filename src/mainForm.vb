@@ -218,6 +218,9 @@ Public Class mainForm
                 g_strSummary &= "FAILED : TIMEOUT in INSTALL.LOG" & vbCrLf
                 bError = False
             End If
+            ' InstallShield results go to ISLogChkT.log only, not to the report or the summary.
+            IShield.SearchInstallSheildSetupFromReg()
+            IShield.CheckInstallLog()
         End If
         ' **********************************************************************
         '   Error 500: .DMP files
