@@ -60,8 +60,6 @@ Public NotInheritable Class WorkFolder
         Dim info As New ProcessStartInfo("mono", """" & Exe & """ " & strArgs)
         info.UseShellExecute = False
         info.WorkingDirectory = m_strPath
-        info.EnvironmentVariables("MONO_REGISTRY_PATH") = RegistryFolder
-        info.EnvironmentVariables("SystemRoot") = "C:\Windows"
         Using p As Process = Process.Start(info)
             If Not p.WaitForExit(120000) Then p.Kill()
             Return p.ExitCode
