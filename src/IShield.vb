@@ -135,15 +135,22 @@ Module IShield
         End Try
         '
         Dim strRegSubKeyList() As String = regTmp.GetSubKeyNames
+        regTmp.Close()
         For Each strRegSubKey As String In strRegSubKeyList
             '
             If strRegSubKey.ToLower(mCi).StartsWith("installshield_{") = True Then
                 LogInfo(" strRegSubKey = " + strRegSubKey.ToString)
-                strInstallSourcePath = Registry.LocalMachine.OpenSubKey(strRegUnintall & strRegSubKey).GetValue("InstallSource").ToString
+                Using regSetup As RegistryKey = Registry.LocalMachine.OpenSubKey(strRegUnintall & strRegSubKey)
+                    strInstallSourcePath = regSetup.GetValue("InstallSource", "").ToString
+                End Using
                 LogInfo(" InstallSource = " & strInstallSourcePath)
                 ' CheckLogFile's result is ignored; this function returns True whenever the
-                ' Uninstall key opens.
-                Call CheckLogFile(strInstallSourcePath)
+                ' Uninstall key opens. An entry without InstallSource has no setup.log to check.
+                If strInstallSourcePath = "" Then
+                    LogInfo(" Result = WARN [no setup.log found]")
+                Else
+                    Call CheckLogFile(strInstallSourcePath)
+                End If
 
 
                 LogInfo("")
@@ -225,10 +232,10 @@ Module IShield
 
                 ' The trailing space means only lines with arguments after setup.exe are matched.
                 If strLine.ToLower(mCi).Contains("\setup.exe ") = True Then
-                    ' The length argument assumes '=' at index 8, i.e. an eight-character key. In
-                    ' "Item0001=C:\X\setup.exe /s", '=' is at 8 and "\setup.exe " at 13, so 13-9=4
+                    ' The folder runs from after '=' up to "\setup.exe ". In
+                    ' "Item0001=C:\X\setup.exe /s", '=' is at 8 and "\setup.exe " at 13, so 13-8-1=4
                     ' characters give "C:\X".
-                    strISPath = strLine.Substring(strLine.IndexOf("=") + 1, strLine.ToLower(mCi).IndexOf("\setup.exe ") - 9)
+                    strISPath = strLine.Substring(strLine.IndexOf("=") + 1, strLine.ToLower(mCi).IndexOf("\setup.exe ") - strLine.IndexOf("=") - 1)
                     ' Entries without the folder or setup.iss are skipped and not counted.
                     If IO.Directory.Exists(strISPath) = False Then Continue For
                     If IO.File.Exists(strISPath & "\setup.iss") = False Then Continue For

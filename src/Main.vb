@@ -14,7 +14,7 @@ Public Class Main
             '
             Dim nfi As System.Globalization.CultureInfo = New System.Globalization.CultureInfo("en-US")
             Dim strINIFile As String = Application.StartupPath & "\" & My.Application.Info.AssemblyName & ".ini"      'PINChkT.ini
-            ' Any exception from here on is swallowed and the process exits without a message.
+            ' Any exception from here on ends the process with exit code 1 and no message.
             Dim strArg As String = Command().ToLower(nfi)
             '
             If InStr(strArg, "/dev") > 0 Then
@@ -37,7 +37,7 @@ Public Class Main
             g_oForm = Nothing
 
         Catch eX As Exception
-            '
+            Environment.ExitCode = 1
         End Try
     End Sub
 End Class

@@ -26,7 +26,7 @@ Public Class RegDevT3
     Private g_bDebug As Boolean = False
     Private g_nFailNumber As Integer = 0
     Private g_nIgnoreList As Integer = 0
-    Private g_arrStrIgnoreDev(100) As String
+    Private g_arrStrIgnoreDev(101) As String
 
     Public Sub Main()
         g_arrStrIgnoreDev(0) = ""
@@ -34,7 +34,7 @@ Public Class RegDevT3
         Dim sINIDebug As New System.Text.StringBuilder(512)
         ' Main reads DEBUG from PINChkT.ini, while RegDevice reads it from g_strINIFile.
         GetPrivateProfileString("PreinChk", "DEBUG", "0", sINIDebug, sINIDebug.Capacity, ".\PINChkT.ini")
-        If CType(sINIDebug.ToString(), Integer) = 1 Then
+        If Val(sINIDebug.ToString()) = 1 Then
             g_bDebug = True
         End If
 
@@ -64,7 +64,7 @@ Public Class RegDevT3
 
         Dim sINIDebug As New System.Text.StringBuilder(512)
         GetPrivateProfileString("PreinChk", "DEBUG", "0", sINIDebug, sINIDebug.Capacity, g_strINIFile)
-        If CType(sINIDebug.ToString(), Integer) = 1 Then
+        If Val(sINIDebug.ToString()) = 1 Then
             g_bDebug = True
         End If
 
@@ -94,7 +94,8 @@ Public Class RegDevT3
             ioclass = New System.Management.ManagementClass("Win32_PnPEntity")
         Catch ex As Exception
             strInfoT = "excption during ManagementClass(""Win32_PnPEntity"")" + vbCrLf
-            strInfoT = "[" + ex.Message.ToString() + "]" + vbCrLf
+            strInfoT = strInfoT + "[" + ex.Message.ToString() + "]" + vbCrLf
+            LogInfo(strInfoT)
             Return False
         End Try
 

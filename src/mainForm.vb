@@ -65,7 +65,7 @@ Public Class mainForm
         '
         GetPrivateProfileString("PreinChk", "DEBUG", "0", sb, sb.Capacity, g_strINIFile)
         ' DEBUG=1 echoes the log path and its folder into the report.
-        If sb.ToString = 1 Then
+        If Val(sb.ToString) = 1 Then
             g_bDebug = True
         End If
         '

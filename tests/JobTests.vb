@@ -133,11 +133,13 @@ Public Class JobTests
     <Fact>
     Public Sub CheckRunWritesInstallShieldLog()
         Const ENTRY As String = "Software\Microsoft\Windows\CurrentVersion\Uninstall\InstallShield_{0A1B}"
+        Const NO_SOURCE As String = "Software\Microsoft\Windows\CurrentVersion\Uninstall\InstallShield_{0C2D}"
         Using w As New WorkFolder
             w.WriteGoodImage()
             Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(ENTRY)
                 key.SetValue("InstallSource", "C:\App\")
             End Using
+            Registry.LocalMachine.CreateSubKey(NO_SOURCE).Dispose()
             w.Write("C:\App\setup.log", "[ResponseResult]", "ResultCode=0")
             w.Write("C:\System.sav\util\cia.ini", "[BTOSProcessed]", "Item0001=C:\X\setup.exe /s", "[Next]")
             Directory.CreateDirectory("C:\X")
@@ -147,9 +149,11 @@ Public Class JobTests
                 w.Run("/s")
             Finally
                 Registry.LocalMachine.DeleteSubKeyTree(ENTRY)
+                Registry.LocalMachine.DeleteSubKeyTree(NO_SOURCE)
             End Try
             Dim strLog As String = w.Read("c:\system.sav\Logs\ISLogChkT.log")
             Assert.Contains(" InstallSource = C:\App\" & vbCrLf & " Result = PASSED", strLog)
+            Assert.Contains(" InstallSource = " & vbCrLf & " Result = WARN [no setup.log found]", strLog)
             Assert.Contains("LogFile1: C:\X\setup.log => FAILED", strLog)
             Assert.Contains("[IsLogCheck]" & vbCrLf & "RESULT=FAILED", strLog)
             Assert.EndsWith("RESULT=PASSED", w.Read(REPORT))
