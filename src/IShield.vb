@@ -145,12 +145,8 @@ Module IShield
                 End Using
                 LogInfo(" InstallSource = " & strInstallSourcePath)
                 ' CheckLogFile's result is ignored; this function returns True whenever the
-                ' Uninstall key opens. An entry without InstallSource has no setup.log to check.
-                If strInstallSourcePath = "" Then
-                    LogInfo(" Result = WARN [no setup.log found]")
-                Else
-                    Call CheckLogFile(strInstallSourcePath)
-                End If
+                ' Uninstall key opens.
+                Call CheckLogFile(strInstallSourcePath)
 
 
                 LogInfo("")
@@ -165,10 +161,10 @@ Module IShield
     Private Function CheckLogFile(ByVal strPath As String) As Boolean
         Dim strResult As String = ""
         ' InstallSource must end in a backslash because setup.log is appended directly: C:\App\
-        ' gives C:\App\setup.log.
+        ' gives C:\App\setup.log. An entry without InstallSource has no setup.log to check.
         Dim strSLogFilePath As String = strPath & "setup.log"
         '
-        If IO.File.Exists(strSLogFilePath) = False Then
+        If strPath = "" OrElse IO.File.Exists(strSLogFilePath) = False Then
             ' A missing setup.log is logged as WARN but still returns True.
             LogInfo(" Result = WARN [no setup.log found]")
             Return True
