@@ -12,12 +12,10 @@ Public Class RegDevT3
         ByVal strKeyName As String, _
         ByVal strDefault As String, _
         ByVal strFileName As String) As String
-        Dim strValue As String = strDefault
         Dim sBuilder As New System.Text.StringBuilder(512)
         GetPrivateProfileString(strAppName, strKeyName, strDefault, _
             sBuilder, sBuilder.Capacity, strFileName)
-        strValue = sBuilder.ToString().Trim()
-        GetPrivateINIString = strValue
+        GetPrivateINIString = sBuilder.ToString().Trim()
     End Function
 
     Private g_strLogFile As String = "c:\system.sav\Logs\RegDevT.log"
@@ -88,32 +86,31 @@ Public Class RegDevT3
     Private Function SearchImagingDevice() As Boolean
         Dim bReturn As Boolean = True
         Dim strInfoT As String = ""
-        Dim ioclass As System.Management.ManagementClass
+        Dim oDeviceClass As System.Management.ManagementClass
 
         Try
-            ioclass = New System.Management.ManagementClass("Win32_PnPEntity")
+            oDeviceClass = New System.Management.ManagementClass("Win32_PnPEntity")
         Catch ex As Exception
             strInfoT = "excption during ManagementClass(""Win32_PnPEntity"")" + vbCrLf
-            strInfoT = strInfoT + "[" + ex.Message.ToString() + "]" + vbCrLf
+            strInfoT = strInfoT + "[" + ex.Message + "]" + vbCrLf
             LogInfo(strInfoT)
             Return False
         End Try
 
         LogInfo("")
-        For Each objioBIOS As System.Management.ManagementObject In ioclass.GetInstances()
+        For Each objDevice As System.Management.ManagementObject In oDeviceClass.GetInstances()
             ' A device counts as faulty when its error code is neither 0 (working) nor 45 (not
             ' currently connected) and its PNPDeviceID matches no ignore entry.
-            If (objioBIOS.Item("ConfigManagerErrorCode") <> "0") And (objioBIOS.Item("ConfigManagerErrorCode") <> "45") AndAlso (IsIgnore(objioBIOS.Item("PNPDeviceID").ToString()) = False) Then
-                strInfoT = ""
+            If (objDevice.Item("ConfigManagerErrorCode") <> "0") And (objDevice.Item("ConfigManagerErrorCode") <> "45") AndAlso (IsIgnore(objDevice.Item("PNPDeviceID").ToString()) = False) Then
                 strInfoT = "FAILED DEVICE #" + g_nFailNumber.ToString + ":" + vbCrLf
                 ' Description can be null for some devices.
-                If (Not objioBIOS.Item("Description") = Nothing) Then
-                    strInfoT = strInfoT + "Description  : " + objioBIOS.Item("Description").ToString() + vbCrLf
+                If (Not objDevice.Item("Description") = Nothing) Then
+                    strInfoT = strInfoT + "Description  : " + objDevice.Item("Description").ToString() + vbCrLf
                 Else
                     strInfoT = strInfoT + "Description  : Unknown Device" + vbCrLf
                 End If
-                strInfoT = strInfoT + "PNPDeviceID  : " + objioBIOS.Item("PNPDeviceID").ToString() + vbCrLf
-                strInfoT = strInfoT + "Code         : [" + objioBIOS.Item("ConfigManagerErrorCode").ToString() + "]"
+                strInfoT = strInfoT + "PNPDeviceID  : " + objDevice.Item("PNPDeviceID").ToString() + vbCrLf
+                strInfoT = strInfoT + "Code         : [" + objDevice.Item("ConfigManagerErrorCode").ToString() + "]"
                 LogInfo(strInfoT)
                 LogInfo("")
                 bReturn = False
