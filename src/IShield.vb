@@ -49,19 +49,15 @@ Module IShield
     ''' </summary>
     Public Function GetPrivateINIString(ByVal strAppName As String, ByVal strKeyName As String, _
         ByVal strDefault As String, ByVal strFileName As String) As String
-        Dim stTemp As String = strDefault
         Dim sb As New System.Text.StringBuilder(512)
 
         GetPrivateProfileString(strAppName, strKeyName, strDefault, sb, sb.Capacity, strFileName)
-        stTemp = sb.ToString.Trim
-
-        Return stTemp
+        Return sb.ToString.Trim
     End Function
     '
     '
     Public Function Init() As Boolean
-        Dim bRet As Boolean = True
-        Return bRet
+        Return True
     End Function
     '
     '   show if OS is 32 or 64 bit OS...
@@ -99,7 +95,6 @@ Module IShield
     '       check the version in the name...
     '
     Public Function SearchInstallSheildSetupFromReg() As Boolean
-        Dim regLM As RegistryKey = Registry.LocalMachine
         Dim regTmp As RegistryKey
         Dim strInstallSourcePath As String
         Dim strRegUnintall As String = ""
@@ -139,7 +134,7 @@ Module IShield
         For Each strRegSubKey As String In strRegSubKeyList
             '
             If strRegSubKey.ToLower(mCi).StartsWith("installshield_{") = True Then
-                LogInfo(" strRegSubKey = " + strRegSubKey.ToString)
+                LogInfo(" strRegSubKey = " + strRegSubKey)
                 Using regSetup As RegistryKey = Registry.LocalMachine.OpenSubKey(strRegUnintall & strRegSubKey)
                     strInstallSourcePath = regSetup.GetValue("InstallSource", "").ToString
                 End Using
@@ -200,7 +195,6 @@ Module IShield
     Public Function CheckInstallLog() As Boolean
         ' Returns False only when cia.ini is missing, and True otherwise. The pass/fail outcome is
         ' written only as IsLogCheck RESULT in ISLogChkT.log.
-        Dim bRet As Boolean = False
         If IO.File.Exists(FILE_PATH_CIA_INI) = False Then
             LogInfo("Couldn't find C:\System.sav\util\cia.ini file...")
             Return False
@@ -246,7 +240,7 @@ Module IShield
                     If IO.File.Exists(strISLogPath) = True Then
                         intIsCounter += 1
                         ' The default -1 makes a missing ResultCode count as FAILED.
-                        If GetPrivateINIString("ResponseResult", "ResultCode", "-1", strISLogPath).Trim = "0" Then
+                        If GetPrivateINIString("ResponseResult", "ResultCode", "-1", strISLogPath) = "0" Then
                             LogInfo("LogFile" & intIsCounter.ToString & ": " & strISLogPath & " => PASSED")
                         Else
                             LogInfo("LogFile" & intIsCounter.ToString & ": " & strISLogPath & " => FAILED")
