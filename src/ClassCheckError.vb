@@ -193,7 +193,7 @@ Public Class ClassCheckError
         End If
         ' OS information is added only when both reference files were found, because the method
         ' exits before this line otherwise.
-        strAllInfo &= vbCrLf & vbCrLf & " OS Info  : " & My.Computer.Info.OSFullName.ToString & vbCrLf
+        strAllInfo &= vbCrLf & vbCrLf & " OS Info  : " & My.Computer.Info.OSFullName & vbCrLf
 
         g_bResult = True
         g_nReturn = 0
@@ -324,7 +324,6 @@ Public Class ClassCheckError
     ''' text.
     ''' </summary>
     Public Function CheckHDDFreeSpaceAtUnbundle() As Boolean
-        Dim bResult As Boolean = False
         Dim strResult As String = ""
         Dim strCheckPoint As String = "checked HDD FREE SPACE during UNBUNDLE"
         InitVal()
@@ -341,8 +340,7 @@ Public Class ClassCheckError
         g_bResult = True
         g_nReturn = 0
         g_strString = strResult
-        bResult = True
-        CheckHDDFreeSpaceAtUnbundle = bResult
+        CheckHDDFreeSpaceAtUnbundle = True
     End Function
     Public Function GetPrivateINIString(ByVal strAppName As String, ByVal strKeyName As String,
                                     ByVal strDefault As String, ByVal strFileName As String) As String
@@ -515,10 +513,10 @@ Public Class ClassCheckError
         g_strString = ""
     End Sub
     Public Function CheckFAILURE_FLAG() As Boolean
-        Dim strSplFile As String = ""
+        Dim strResult As String = ""
         Dim strCheckPoint As String = "checked FAILURE.flg File..."
-        Dim bCheck As Boolean = False
-        Dim bFlag As Boolean = False
+        Dim bAllFailureLog As Boolean = False
+        Dim bFailureFlag As Boolean = False
 
         InitVal()
         CheckFAILURE_FLAG = False
@@ -526,28 +524,28 @@ Public Class ClassCheckError
         ' Both the flag file and AllFailure.log are checked. Either one fails the check, and both
         ' are listed when present.
         If System.IO.File.Exists("C:\system.sav\FAILURE.flg") Then
-            bFlag = True
+            bFailureFlag = True
         End If
         If System.IO.File.Exists("C:\system.sav\Logs\AllFailure.log") Then
-            bCheck = True
+            bAllFailureLog = True
         End If
-        If bFlag Or bCheck Then
-            strSplFile = "FAILED : " & strCheckPoint & vbCrLf
-            If bFlag Then
-                strSplFile &= vbCrLf & vbTab & "Check C:\system.sav\FAILURE.flg..."
+        If bFailureFlag Or bAllFailureLog Then
+            strResult = "FAILED : " & strCheckPoint & vbCrLf
+            If bFailureFlag Then
+                strResult &= vbCrLf & vbTab & "Check C:\system.sav\FAILURE.flg..."
             End If
-            If bCheck Then
-                strSplFile &= vbCrLf & vbTab & "Check C:\system.sav\Logs\AllFailure.log..."
+            If bAllFailureLog Then
+                strResult &= vbCrLf & vbTab & "Check C:\system.sav\Logs\AllFailure.log..."
             End If
-            strSplFile = strSplFile & vbCrLf
+            strResult = strResult & vbCrLf
 
         Else
-            strSplFile = "passed : " & strCheckPoint & vbCrLf & vbCrLf
+            strResult = "passed : " & strCheckPoint & vbCrLf & vbCrLf
             CheckFAILURE_FLAG = True
         End If
 
         g_nReturn = 0
-        g_strString = strSplFile
+        g_strString = strResult
 
     End Function
 
