@@ -12,10 +12,10 @@ Public Class Main
         '
         Try
             '
-            Dim nfi As System.Globalization.CultureInfo = New System.Globalization.CultureInfo("en-US")
+            Dim ci As System.Globalization.CultureInfo = New System.Globalization.CultureInfo("en-US")
             Dim strINIFile As String = Application.StartupPath & "\" & My.Application.Info.AssemblyName & ".ini"      'PINChkT.ini
             ' Any exception from here on ends the process with exit code 1 and no message.
-            Dim strArg As String = Command().ToLower(nfi)
+            Dim strArg As String = Command().ToLower(ci)
             '
             If InStr(strArg, "/dev") > 0 Then
                 Dim clsRegDevT3 As New RegDevT3
@@ -25,16 +25,16 @@ Public Class Main
             '
             ' ********************
             '
-            Dim g_oForm As System.Windows.Forms.Form = New mainForm()
+            Dim oForm As System.Windows.Forms.Form = New mainForm()
 
             ' With /s, Show returns without waiting; otherwise Main blocks until the dialog
             ' closes.
             If InStr(strArg, "/s") > 0 Then
-                Call g_oForm.Show()
+                Call oForm.Show()
             Else
-                g_oForm.ShowDialog()
+                oForm.ShowDialog()
             End If
-            g_oForm = Nothing
+            oForm = Nothing
 
         Catch eX As Exception
             Environment.ExitCode = 1

@@ -123,10 +123,10 @@ Public Class mainForm
         Dim oNow As DateTime = Now      '
         ' en-US fixes month names and lowercasing whatever the machine's locale is. hh is the
         ' 12-hour clock, and no AM/PM marker is written.
-        Dim nfi As CultureInfo = New CultureInfo("en-US")
-        Dim strTime As String = "[" + oNow.ToString("MMM dd, yyyy  hh:mm:ss.fff", nfi) + "]  "
+        Dim ci As CultureInfo = New CultureInfo("en-US")
+        Dim strTime As String = "[" + oNow.ToString("MMM dd, yyyy  hh:mm:ss.fff", ci) + "]  "
         '
-        If InStr(Command().ToLower(nfi), "/fbi") > 0 Then
+        If InStr(Command().ToLower(ci), "/fbi") > 0 Then
             g_bFBI = True
         End If
         '
@@ -198,11 +198,11 @@ Public Class mainForm
         ' **********************************************************************
         '   Error200: FAILURE.flg
         '
-        Dim bIsFailureExist As Boolean = clsCErr.CheckFAILURE_FLAG()
+        Dim bNoFailureFlag As Boolean = clsCErr.CheckFAILURE_FLAG()
         txtBox.Text &= clsCErr.GetErrStr
         txtBox.Text &= "--------------------------------------------------" & vbCrLf
         '
-        If bIsFailureExist = False Then
+        If bNoFailureFlag = False Then
             ' A False result means the flag file was found.
             g_strSummary &= "FAILED : Found FAILURE.flg..." & vbCrLf
             bError = False
@@ -237,10 +237,10 @@ Public Class mainForm
         '   Error600: bad_line
         '
         If g_bFBI = False Then
-            Dim bFBI As Boolean = clsCErr.CheckBadLine
+            Dim bBadLine As Boolean = clsCErr.CheckBadLine
             txtBox.Text &= clsCErr.GetErrStr
             txtBox.Text &= "--------------------------------------------------" & vbCrLf
-            If bFBI = False Then
+            If bBadLine = False Then
                 g_strSummary &= "FAILED : DATA CORRPUTIONS in INSTALL.log" & vbCrLf
                 bError = False
             End If
@@ -333,10 +333,10 @@ Public Class mainForm
     ''' registers devices and closes without checking; with /s it closes once the report is done.
     ''' </summary>
     Private Sub mainForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
-        Dim nfi As CultureInfo = New CultureInfo("en-US")
-        Dim strArg As String = Command().ToLower(nfi)
+        Dim ci As CultureInfo = New CultureInfo("en-US")
+        Dim strArg As String = Command().ToLower(ci)
         '
-        Dim strINIPath As String = Application.StartupPath & "\" & My.Application.Info.AssemblyName & ".ini"      'PINChkT.ini
+        Dim strINIPath As String = g_strINIFile
         If System.IO.File.Exists(strINIPath) = False Then
             strINIPath = PATH_APP_INI
         End If
@@ -357,7 +357,7 @@ Public Class mainForm
         '
         '   Check if /fbi is in command line
         '
-        If InStr(Command().ToLower(nfi), "/fbi") > 0 Then
+        If InStr(strArg, "/fbi") > 0 Then
             g_bFBI = True
         End If
         '
